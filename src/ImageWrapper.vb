@@ -41,7 +41,7 @@ Public Class ImageWrapper
 
     Public Sub DrawLine(ByVal startX As Integer, ByVal endX As Integer, ByVal startY As Integer, ByVal endY As Integer)
         If Not oGraphics Is Nothing Then
-            oGraphics.DrawLine(Pens.Black, startX, endX, startY, endY)
+            oGraphics.DrawLine(Pens.Black, startX, startY, endX, endY)
         Else
             Throw New Exception("Error in DrawLine. oGraphics has not been instantiated.")
         End If
@@ -97,7 +97,7 @@ Public Class ImageWrapper
 
         ' This local Bitmap hides the field, so the template never becomes the picture that
         ' WriteText, SaveImage and the Draw methods work on.
-        Dim oBM As New Bitmap(CType(nWidth, Integer), CType(nHeight, Integer), Imaging.PixelFormat.Format64bppArgb)
+        Dim oBM As New Bitmap(CType(nWidth, Integer), CType(nHeight, Integer), Imaging.PixelFormat.Format32bppArgb)
         oBM.SetResolution(CType(300, Single), CType(300, Single))
 
         Using oGraphics As Graphics = Graphics.FromImage(oBM)
