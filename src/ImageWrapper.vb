@@ -26,6 +26,7 @@ Public Class ImageWrapper
             End If
 
             oGraphics.DrawString(sText, objFont, Brushes.Black, x, y)
+            objFont.Dispose()
         Else
             MsgBox("Error in DrawLine WriteText. oGraphics has not be instantiated")
         End If
@@ -67,12 +68,14 @@ Public Class ImageWrapper
         ' without this the bytes would be wrong or decoding would fail.
         b64String = sBase64String.Replace(" ", "+")
         buffer = Convert.FromBase64String(b64String)
-        Using ioStream As New IO.MemoryStream(buffer)
-            oBM = New Bitmap(ioStream, False) 'True uses embedded color management (default is false).
-            ' The Graphics is kept, so the drawing methods work only after CreateBaseImage has
-            ' run.
-            oGraphics = Graphics.FromImage(oBM)
-        End Using
+        ' GDI+ may read the stream as long as the Bitmap lives, so it is not closed here.
+        Dim ioStream As New IO.MemoryStream(buffer)
+        If Not oGraphics Is Nothing Then oGraphics.Dispose()
+        If Not oBM Is Nothing Then oBM.Dispose()
+        oBM = New Bitmap(ioStream, False) 'True uses embedded color management (default is false).
+        ' The Graphics is kept, so the drawing methods work only after CreateBaseImage has
+        ' run.
+        oGraphics = Graphics.FromImage(oBM)
 
     End Sub
 
@@ -110,18 +113,24 @@ Public Class ImageWrapper
             ' Drawing at a point scales each logo by its own resolution against the 300 DPI set
             ' above.
             oGraphics.DrawImage(oImage, 10, 10)
+            oImage.Dispose()
             oImage = Bitmap.FromFile("C:\Development\Images\Sized\POST.jpg")
             oGraphics.DrawImage(oImage, 10, 350)
+            oImage.Dispose()
             oImage = Bitmap.FromFile("C:\Development\Images\Sized\Computer.jpg")
             oGraphics.DrawImage(oImage, 55, 475)
+            oImage.Dispose()
             oImage = Bitmap.FromFile("C:\Development\Images\Sized\Phone.jpg")
             oGraphics.DrawImage(oImage, 59, 575)
+            oImage.Dispose()
             oImage = Bitmap.FromFile("C:\Development\Images\Sized\BPAY.jpg")
             oGraphics.DrawImage(oImage, 62, 660)
+            oImage.Dispose()
 
             ' Inset by 1 and shrunk by 2 so the border stays inside the bitmap. At 2126 px wide it
             ' spans x 1 to 2125.
             oGraphics.DrawRectangle(Pens.Black, New Rectangle(1, 1, nWidth - 2, nHeight - 2))
+            objFont.Dispose()
         End Using
         oBM.Save(sPath, ImageFormat.Jpeg)
 
@@ -130,6 +139,7 @@ Public Class ImageWrapper
             Dim byteImage As Byte() = ms.ToArray()
             sMemoryPath = Convert.ToBase64String(byteImage)
         End Using
+        oBM.Dispose()
         oBM = Nothing
 
         Return sMemoryPath
