@@ -60,7 +60,7 @@ Public Class ImageWrapper
         Dim b64String As String
         Dim sBase64String As String
         Dim buffer() As Byte
-        Dim xdoc As New XDocument
+        Dim xdoc As XDocument
         xdoc = XDocument.Parse(My.Resources.DEFT_BaseImage)
 
         sBase64String = xdoc.Element("BaseImage").Element("Base64String").Value
@@ -101,13 +101,13 @@ Public Class ImageWrapper
         ' This local Bitmap hides the field, so the template never becomes the picture that
         ' WriteText, SaveImage and the Draw methods work on.
         Dim oBM As New Bitmap(CType(nWidth, Integer), CType(nHeight, Integer), Imaging.PixelFormat.Format32bppArgb)
-        oBM.SetResolution(CType(300, Single), CType(300, Single))
+        oBM.SetResolution(300, 300)
 
         Using oGraphics As Graphics = Graphics.FromImage(oBM)
             ' A new Bitmap starts transparent and JPEG keeps no alpha, so the background is filled
             ' first.
             oGraphics.Clear(Color.White)
-            Dim objFont As New Font("Arial", "8")
+            Dim objFont As New Font("Arial", 8)
 
             oImage = Bitmap.FromFile("C:\Development\Images\Sized\DEFT.jpg")
             ' Drawing at a point scales each logo by its own resolution against the 300 DPI set
