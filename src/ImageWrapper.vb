@@ -91,7 +91,7 @@ Public Class ImageWrapper
         Dim nWidth As Single = 18.0
         Dim nHeight As Single = 6.7
         Dim oImage As Drawing.Image
-        Dim sMemoryPath As String = ""
+        Dim sBase64String As String = ""
 
         ' 18 gives about 2126 pixels and 6.7 about 791. CType rounds to the nearest integer rather
         ' than truncating.
@@ -137,12 +137,12 @@ Public Class ImageWrapper
         Using ms As New IO.MemoryStream()
             oBM.Save(ms, ImageFormat.Jpeg)
             Dim byteImage As Byte() = ms.ToArray()
-            sMemoryPath = Convert.ToBase64String(byteImage)
+            sBase64String = Convert.ToBase64String(byteImage)
         End Using
         oBM.Dispose()
         oBM = Nothing
 
-        Return sMemoryPath
+        Return sBase64String
 
     End Function
 
